@@ -5,13 +5,13 @@ Imports RestSharp
 Imports System.Net.Mail
 
 Public Class Form1
-    Dim connection As New SqlConnection("Data Source = 203.0.113.10; Initial Catalog=PowerBIv2; User ID = app_user; Password = <DB_PASSWORD>; Connect Timeout = 30;")
+    Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PowerBIv2").ConnectionString)
     ''' <summary>
     ''' A separate connection is needed because dr1 keeps the first one busy with an open reader
     ''' while each user's tasks are read.
     ''' </summary>
-    Dim connection2 As New SqlConnection("Data Source = 203.0.113.10; Initial Catalog=PowerBIv2; User ID = app_user; Password = <DB_PASSWORD>; Connect Timeout = 30;")
-    Dim connection3 As New SqlConnection("Data Source = 203.0.113.10; Initial Catalog=PowerBIv2; User ID = app_user; Password = <DB_PASSWORD>; Connect Timeout = 30;")
+    Dim connection2 As New SqlConnection(ConfigurationManager.ConnectionStrings("PowerBIv2").ConnectionString)
+    Dim connection3 As New SqlConnection(ConfigurationManager.ConnectionStrings("PowerBIv2").ConnectionString)
     Dim clientid As String = "<CLIENT_ID>" 'your client id
     Dim groupid As String = "<GROUP_ID>"
     Dim wait_start As Single
@@ -31,7 +31,7 @@ Public Class Form1
     ''' Shared and returns Object, so callers get the token string untyped.
     ''' </summary>
     Shared Function get_token_api()
-        Dim client = New RestClient("https://login.microsoftonline.com/<TENANT_ID>/oauth2/v2.0/token")
+        Dim client = New RestClient(ConfigurationManager.AppSettings("TokenUrl"))
         client.Timeout = -1
         Dim request = New RestRequest(Method.POST)
         request.AddHeader("Content-Type", "application/x-www-form-urlencoded")
@@ -56,7 +56,7 @@ Public Class Form1
     End Function
 
     Shared Function user_token()
-        Dim client = New RestClient("https://login.microsoftonline.com/<TENANT_ID>/oauth2/v2.0/token")
+        Dim client = New RestClient(ConfigurationManager.AppSettings("TokenUrl"))
         client.Timeout = -1
         Dim request = New RestRequest(Method.POST)
         request.AddHeader("Content-Type", "application/x-www-form-urlencoded")
@@ -217,7 +217,7 @@ Public Class Form1
             ' With EnableSsl on port 587, SmtpClient upgrades the connection with STARTTLS.
             SmtpMail.Port = 587
             SmtpMail.EnableSsl = True 'OBRIGATÓRIO PARA O OUTLOOK
-            SmtpMail.Host = "smtp.gmail.com"
+            SmtpMail.Host = ConfigurationManager.AppSettings("SmtpHost")
 
             'PRIMEIRO MONTA O CABEÇA DO EMAIL DEPOIS CONSTROI O BODY
 
@@ -234,7 +234,7 @@ Public Class Form1
             EmailMsg.IsBodyHtml = True 'mensagem em modo HTML'
 
             'Colocar Imagem no emaiL:
-            Dim img1 As Attachment = New Attachment("C:\Imagens_VB\logo_mp.jpg")
+            Dim img1 As Attachment = New Attachment(ConfigurationManager.AppSettings("LogoFile"))
             ' The logo is read from a fixed local path, so the file must exist on the machine
             ' running this.
             EmailMsg.Attachments.Add(img1) 'coloca imagem
