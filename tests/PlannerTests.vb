@@ -39,6 +39,25 @@ Public Class PlannerTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub GetTokenApiReturnsTheWholeAppToken()
+        CheckToken(Form1.get_token_api(), """appid"":""<CLIENT_ID>""")
+    End Sub
+
+    <Fact>
+    Public Sub UserTokenReturnsTheWholeUserToken()
+        CheckToken(Form1.user_token(), """appid"":""<USER_CLIENT_ID>"",""upn"":""planner.user@company.example""")
+    End Sub
+
+    Private Shared Sub CheckToken(token As String, claims As String)
+        Assert.Equal(TokenServer.LastToken, token)
+        Dim parts = token.Split("."c)
+        Assert.Equal(3, parts.Length)
+        Assert.All(parts, Sub(part) Assert.Matches("^[A-Za-z0-9_-]+$", part))
+        Dim payload = parts(1).Replace("-"c, "+"c).Replace("_"c, "/"c)
+        Assert.Contains(claims, Encoding.UTF8.GetString(Convert.FromBase64String(payload.PadRight(((payload.Length + 3) \ 4) * 4, "="c))))
+    End Sub
+
     ' The headers with their encoded words (=?utf-8?Q?...?=) decoded.
     Private Shared Function Unfold(mail As String) As String
         Return Regex.Replace(mail, "=\?utf-8\?Q\?(.*?)\?=", Function(m) Uri.UnescapeDataString(m.Groups(1).Value.Replace("="c, "%"c)))
