@@ -26,8 +26,9 @@ Public Class PlannerTests
         Dim bruno = mails.Single(Function(m) m.Contains("To: bruno@company.example"))
         Assert.Contains("Subject: Pêndencias - Ana Lima - 1  tarefa em atraso.", Unfold(ana))
         Assert.Contains("Subject: Pêndencias - Bruno Reis - 2  tarefas em atraso.", Unfold(bruno))
-        Assert.Contains("Revisar contrato", Html(ana))
-        Assert.Contains(New DateTime(2026, 11, 2, 9, 30, 0).ToString(), Html(ana))
+        Dim anaHtml = Html(ana)
+        Assert.Contains("Revisar contrato", anaHtml)
+        Assert.Contains(New DateTime(2026, 11, 2, 9, 30, 0).ToString(), anaHtml)
 
         Dim brunoHtml = Html(bruno)
         Dim first = brunoHtml.IndexOf("Fechar caixa")
