@@ -119,6 +119,7 @@ Public Class Form1
             ' Cabecalho becomes the subject. With 3 distinct tasks it reads "... - 3  tarefas em
             ' atraso."; with exactly 1 it uses the singular "tarefa".
             Dim titulo As String = dr1("Cabecalho").ToString
+            email = ""
 
             'Puxa cada tarefa atrasada por usuário que será colocado no body
 
@@ -154,7 +155,7 @@ Public Class Form1
                                             ORDER BY P.[title_plan] ASC, B.name ASC,[createdDateTime] ASC", connection2)
             Dim param = cmd2.Parameters.Add("@user", SqlDbType.VarChar)
             ' An empty user_resp is sent as NULL. Under default ANSI_NULLS, "user_resp = NULL"
-            ' matches no rows, so the table has only its header.
+            ' matches no rows, so no address is found and no e-mail goes out.
             param.Value = If(user_resp = "", DBNull.Value, CType(user_resp, Object))
             Dim dr2 As SqlDataReader = cmd2.ExecuteReader()
 
@@ -200,6 +201,7 @@ Public Class Form1
             End While
             dr2.Close()
             connection2.Close()
+            If email = "" Then Continue While ' no task row with an address (no directory record): nobody to send to
 
             body = body & "</tbody>" & vbNewLine
             body = body & "</table>" & vbNewLine

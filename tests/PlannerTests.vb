@@ -21,7 +21,7 @@ Public Class PlannerTests
         Assert.Equal(0, run.ExitCode)
 
         Dim mails = Directory.GetFiles(MailFolder, "*.eml").Select(Function(f) File.ReadAllText(f)).ToList()
-        Assert.Equal(2, mails.Count)
+        Assert.Equal(2, mails.Count) ' none for Caio, who has no address
         Dim ana = mails.Single(Function(m) m.Contains("To: ana@company.example"))
         Dim bruno = mails.Single(Function(m) m.Contains("To: bruno@company.example"))
         Assert.Contains("Subject: Pêndencias - Ana Lima - 1  tarefa em atraso.", Unfold(ana))
