@@ -14,15 +14,15 @@ Public Class Form1
     Dim connection3 As New SqlConnection(ConfigurationManager.ConnectionStrings("PowerBIv2").ConnectionString)
     Dim clientid As String = "<CLIENT_ID>" 'your client id
     Dim groupid As String = "<GROUP_ID>"
-    Dim wait_start As Single
+    Dim wait_start As Date
 
     ''' <summary>
     ''' This is a busy wait that keeps calling DoEvents, so the form keeps repainting and TextBox1
     ''' updates show while Load is still running.
     ''' </summary>
     Sub wait(ByVal seconds As Single)
-        wait_start = DateAndTime.Timer
-        Do While DateAndTime.Timer < wait_start + seconds
+        wait_start = Date.UtcNow
+        Do While Date.UtcNow < wait_start.AddSeconds(seconds)
             Application.DoEvents()
         Loop
     End Sub
@@ -176,13 +176,13 @@ Public Class Form1
             body = body & "<td style='text-align: center;'><strong>CriadorTarefa</strong></td>" & vbNewLine
             body = body & "<td style='text-align: center;'><strong>Status</strong></td>" & vbNewLine
             While dr2.Read
+                ' Every row comes from the same user_resp, so email ends up holding that user's
+                ' address after the loop.
+                email = dr2("Email").ToString
                 TextBox1.Text = "Enviando email para " & dr2("ResponsavelTarefa").ToString & " " & "(" & email & ")"
 
                 ' A 1-second pause per task row slows the loop so each status line stays readable.
                 wait(1)
-                ' Every row comes from the same user_resp, so email ends up holding that user's
-                ' address after the loop.
-                email = dr2("Email").ToString
                 'CONSTRUÇÃO DO BODY
                 body = body & "<tr>" & vbNewLine
                 ' Each value is HTML-encoded so task text containing < or & cannot break the table
@@ -267,6 +267,9 @@ Public Class Form1
             EmailMsg.Body = html_body
             ' Each message is sent synchronously, one at a time, inside the user loop.
             SmtpMail.Send(EmailMsg)
+            img1.Dispose() ' releases the logo file
+            EmailMsg.Dispose()
+            SmtpMail.Dispose()
         End While
 
         ' The icon is swapped only after every user has been processed, which marks completion.
