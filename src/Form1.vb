@@ -43,7 +43,7 @@ Public Class Form1
         request.AddParameter("client_secret", "<CLIENT_SECRET>")
         request.AddParameter("scope", "https://graph.microsoft.com/.default")
         Dim response = client.Execute(request)
-        Dim response_content = response.Content.ToString()
+        Dim response_content = response.Content
         ' The token is cut out by position, not parsed: everything from character 79 up to the
         ' last two characters. For a 1,000-character response this is Substring(79, 919), covering
         ' characters 79 to 997. Any change in the length of the text before the token moves the
@@ -91,10 +91,8 @@ Public Class Form1
 
 
         Dim body As String = ""
-        Dim Area As String = ""
         Dim email As String = ""
 
-        body = ""
         'Importa usuário por usuário que tem pendências no planner
         Dim cmd1 = New SqlCommand("SELECT  
 	                                        user_resp, 
@@ -156,7 +154,7 @@ Public Class Form1
             Dim param = cmd2.Parameters.Add("@user", SqlDbType.VarChar)
             ' An empty user_resp is sent as NULL. Under default ANSI_NULLS, "user_resp = NULL"
             ' matches no rows, so no address is found and no e-mail goes out.
-            param.Value = If(user_resp = "", DBNull.Value, CType(user_resp, Object))
+            param.Value = If(user_resp = "", DBNull.Value, user_resp)
             Dim dr2 As SqlDataReader = cmd2.ExecuteReader()
 
             'Construção do formato do Body: 
@@ -222,8 +220,6 @@ Public Class Form1
             SmtpMail.Host = ConfigurationManager.AppSettings("SmtpHost")
 
             'PRIMEIRO MONTA O CABEÇA DO EMAIL DEPOIS CONSTROI O BODY
-
-            EmailMsg = New MailMessage()
 
             EmailMsg.From = New MailAddress("Gestão da Informação Empresa Exemplo <reports@company.example>") 'Nome + e-mail
 
