@@ -234,8 +234,8 @@ Public Class Form1
             'Colocar Imagem no emaiL:
             Dim img1 As Attachment = New Attachment(ConfigurationManager.AppSettings("LogoFile"))
             img1.ContentId = "logo_mp.jpg" ' referenced by <img src = 'cid:logo_mp.jpg'> in the body
-            ' The logo is read from a fixed local path, so the file must exist on the machine
-            ' running this.
+            ' The logo is read from the path in the LogoFile setting, so the file must exist on the
+            ' machine running this.
             EmailMsg.Attachments.Add(img1) 'coloca imagem
 
             'Monta o HTML completo do email com a tabela
